@@ -47,7 +47,7 @@ Namespace UDP
             receiver.Start(listener)
         End Sub
 
-        Private Sub Receive(ByVal socket As Object)
+        Private Sub Receive(ByVal socket As UdpClient)
             Dim from As IPEndPoint = Nothing
             Try
                 Do
