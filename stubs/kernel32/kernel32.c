@@ -33,8 +33,10 @@ int MapViewOfFile(int handle, int access, int offsetHigh, int offsetLow, int byt
     int i = 0;
     while (i < 16 && views[i].address)
         i++;
+    if (i == 16)
+        return 0;
     /* The kernel takes the hint when that range is free; try the next one when it isn't. */
-    for (uintptr_t hint = 0x10000000; i < 16 && hint + size <= LIMIT; hint += 0x1000000) {
+    for (uintptr_t hint = 0x10000000; hint + size <= LIMIT; hint += 0x1000000) {
         void *view = mmap((void *)hint, size, PROT_READ, MAP_SHARED, handle - 1, offset);
         if (view == MAP_FAILED)
             return 0;
