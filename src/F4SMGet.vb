@@ -242,10 +242,10 @@ Public Class F4SMGet
     Public FD As New F4SMGet.FlightData
 
 #Region "Aliases For Memory Functions"
-    Private Declare Function OpenFileMapping Lib "kernel32" Alias "OpenFileMappingA" (ByVal dwDesiredAccess As Integer, ByVal bInheritHandle As Integer, ByVal lpName As String) As Integer
-    Private Declare Function CloseHandle Lib "kernel32" (ByVal hObject As Integer) As Integer
-    Private Declare Function MapViewOfFile Lib "kernel32" (ByVal hFileMappingObject As Integer, ByVal dwDesiredAccess As Integer, ByVal dwFileOffsetHigh As Integer, ByVal dwFileOffsetLow As Integer, ByVal dwNumberOfBytesToMap As Integer) As Integer
-    Private Declare Function UnmapViewOfFile Lib "kernel32" (ByVal lpBaseAddress As Integer) As Integer
+    Private Declare Function OpenFileMapping Lib "kernel32" Alias "OpenFileMappingA" (ByVal dwDesiredAccess As Integer, ByVal bInheritHandle As Integer, ByVal lpName As String) As IntPtr
+    Private Declare Function CloseHandle Lib "kernel32" (ByVal hObject As IntPtr) As Integer
+    Private Declare Function MapViewOfFile Lib "kernel32" (ByVal hFileMappingObject As IntPtr, ByVal dwDesiredAccess As Integer, ByVal dwFileOffsetHigh As Integer, ByVal dwFileOffsetLow As Integer, ByVal dwNumberOfBytesToMap As IntPtr) As IntPtr
+    Private Declare Function UnmapViewOfFile Lib "kernel32" (ByVal lpBaseAddress As IntPtr) As Integer
     Private Declare Sub CopyMemory Lib "kernel32" Alias "RtlMoveMemory" (ByVal pDst As Object, ByVal pSrc As String, ByVal ByteLen As Long)
 #End Region
 
@@ -263,7 +263,7 @@ Public Class F4SMGet
         Dim lpName As String = "FalconSharedMemoryArea"
 
         'Call OpenFileMapping to get the handle of the file map object.
-        Dim hMemory As Integer = OpenFileMapping(dwDesiredAccess, bInheritHandle, lpName)
+        Dim hMemory As IntPtr = OpenFileMapping(dwDesiredAccess, bInheritHandle, lpName)
 
         ' A handle of 0 means the named mapping could not be opened. FD then keeps its
         ' previous values rather than being cleared.
@@ -272,7 +272,7 @@ Public Class F4SMGet
         End If
 
         'Call MapViewOfFile to get a pointer to the shared memory block
-        Dim ptr As Integer = MapViewOfFile(hMemory, FILE_MAP_READ, 0, 0, 0)
+        Dim ptr As IntPtr = MapViewOfFile(hMemory, FILE_MAP_READ, 0, 0, 0)
 
         ' PtrToStructure copies the fields into FD, so the values stay valid after the view is
         ' unmapped. The view must not be unmapped before this copy.
