@@ -225,7 +225,7 @@ Public Class F4SMGet
                 Return oilPressure
             End Get
         End Property
-        Public ReadOnly Property f4_lightbits() As Single
+        Public ReadOnly Property f4_lightbits() As Integer
 
             Get
 
