@@ -276,13 +276,9 @@ Public Class F4SMGet
 
         ' PtrToStructure copies the fields into FD, so the values stay valid after the view is
         ' unmapped. The view must not be unmapped before this copy.
-        Dim memPtr As IntPtr
-
-        'Read the shared memory file and translate the raw data into the new structure.
-        memPtr = CType(ptr, IntPtr)
 
         'Marshal the shared memory pointer into the structure.
-        Marshal.PtrToStructure(memPtr, FD)
+        Marshal.PtrToStructure(ptr, FD)
 
         'Call UnmapViewOfFile to remove current view of the file
         Call UnmapViewOfFile(ptr)
